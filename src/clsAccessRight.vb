@@ -334,7 +334,7 @@ Public Class clsAccessRight
     End Function
 
     Public Function bGroupHasChange() As Boolean
-        bGroupHasChange = dbGrp.DataSet.HasChanges() And dbAR.DataSet.HasChanges()
+        bGroupHasChange = dbGrp.DataSet.HasChanges() Or dbAR.DataSet.HasChanges()
     End Function
 
     Public Function drRefreshAccessRight(ByVal psStaffGrpID As String) As DataRow()
@@ -418,7 +418,10 @@ Public Class clsAccessRight
             dtChanged = Nothing
 
             bSaveAccessRight = dbGrp.bCommitTransaction(True)
-        Catch ex As Exception : EL.errLog(ex) : Return False : End Try
+        Catch ex As Exception : EL.errLog(ex) : Return False
+        Finally
+            dbGrp.Dispose()
+        End Try
     End Function
 
 #End Region
@@ -541,7 +544,7 @@ Public Class clsAccessRight
                             With CType(dtChanged.DefaultView, DataView)
                                 .RowStateFilter = DataViewRowState.OriginalRows
                                 If dtChanged.Rows.Count > 0 Then
-                                    iStatus = .Item(0).Item("staff_status")
+                                    iStatus = dtChanged.Rows(i).Item("staff_status", DataRowVersion.Original)
                                 Else
                                     Return False
                                 End If
