@@ -49,9 +49,7 @@ Public Class clsSQL
 
     Public Function insertStaffGroup(ByVal psGrpID As String, ByVal psName_tc As String, ByVal psName_sc As String, ByVal psName_en As String, _
                                      ByVal pbCMP As Boolean, ByVal pbStatus As Boolean, ByVal psStaff As String) As MySqlCommand
-        Return cmd("INSERT INTO staffGroup (staffGrp_id, staffGrp_name_tc, staffGrp_name_sc, staffGrp_name_en, staffGrp_cmp, staffGrp_status, staffGrp_create_by, staffGrp_create_date) " & _
-                   "VALUES (@grp, @tc, @sc, @en, @cmp, @status, @by, NOW())", _
-                   "@grp", psGrpID, "@tc", psName_tc, "@sc", psName_sc, "@en", psName_en, "@cmp", iFlag(pbCMP), "@status", iFlag(pbStatus), "@by", psStaff)
+        Return InsertGroup(psGrpID, psName_tc, psName_sc, psName_en, pbCMP, Nothing, psStaff, Not pbStatus)
     End Function
 
     Public Function updateStaffGroup(ByVal psGrpID As String, ByVal psName_tc As String, ByVal psName_sc As String, ByVal psName_en As String, _
