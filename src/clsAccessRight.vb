@@ -328,7 +328,7 @@ Public Class clsAccessRight
 
     Public Function bIsGrpNameValid(ByVal psLang As String, ByVal psStaffGrpName As String, ByVal psStaffGrpId As String) As Boolean
         Try
-            If dbGrp.DataTable.Select("staffGrp_name_" & psLang & " = '" & psStaffGrpName & "' AND staffGrp_id <> '" & psStaffGrpId & "'").Length > 0 Then Return False
+            If dbGrp.DataTable.Select("staffGrp_name_" & psLang & " = '" & psStaffGrpName.Replace("'", "''") & "' AND staffGrp_id <> '" & psStaffGrpId & "'").Length > 0 Then Return False
             Return True
         Catch ex As Exception : EL.errLog(ex) : Return False : End Try
     End Function
