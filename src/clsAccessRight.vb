@@ -2,7 +2,6 @@ Imports DLL_Connection
 Imports DLL_SQL ' clsSQL
 Imports DLL_Error_Log ' EL
 Imports DLL_Others 'clsOther
-Imports System.Data.SqlClient
 Imports System.Windows.Forms
 
 Public Class clsAccessRight
@@ -12,7 +11,7 @@ Public Class clsAccessRight
     Dim clsSQL As New clsSQL
 
     Private msLang As String = "tc"
-    Private miGuard As String = 0
+    Private miGuard As Integer = 0
 
     Private dbGrp As clsDB
     Private dbAR As clsDB
