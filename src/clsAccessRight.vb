@@ -402,7 +402,7 @@ Public Class clsAccessRight
                                                                  psStaff), True, , "tcma") Then Return False
             End If
 
-            Dim dtChanged As Object = IIf(dbAR.DataTable.GetChanges() Is Nothing, New DataTable, dbAR.DataTable.GetChanges())
+            Dim dtChanged As DataTable = IIf(dbAR.DataTable.GetChanges() Is Nothing, New DataTable, dbAR.DataTable.GetChanges())
 
             For i As Integer = 0 To dtChanged.Rows.Count - 1
                 If dtChanged.Rows(i).RowState = DataRowState.Added Then
@@ -524,7 +524,7 @@ Public Class clsAccessRight
         Try
             dbUser.beginTransaction(True)
 
-            Dim dtChanged As Object = IIf(dbUser.DataTable.GetChanges() Is Nothing, New DataTable, dbUser.DataTable.GetChanges())
+            Dim dtChanged As DataTable = IIf(dbUser.DataTable.GetChanges() Is Nothing, New DataTable, dbUser.DataTable.GetChanges())
 
             For i As Integer = 0 To dtChanged.Rows.Count - 1
                 If dtChanged.Rows(i).RowState = DataRowState.Added Then
@@ -540,7 +540,7 @@ Public Class clsAccessRight
 
                         If pbCMP Then
                             Dim iStatus As Integer = 0
-                            With CType(dtChanged.DefaultView, DataView)
+                            With dtChanged.DefaultView
                                 .RowStateFilter = DataViewRowState.OriginalRows
                                 If dtChanged.Rows.Count > 0 Then
                                     iStatus = dtChanged.Rows(i).Item("staff_status", DataRowVersion.Original)
