@@ -585,14 +585,10 @@ Public Class clsAccessRight
     Public Function sGetRegExpRule() As String
         sGetRegExpRule = ""
         Dim dt As DataTable = New clsDB("select * from tcma.general_setting where genSet_name in ('set_upper', 'set_lower', 'set_num', 'set_special', 'set_len', 'set_len_val')").DataTable
-        Dim sRegExp As String = ""
         Try
             For Each row As DataRow In dt.Rows
 
-                If Not row("genSet_val").ToString = "0" Then
-                Else
-                    Continue For
-                End If
+                If row("genSet_val").ToString = "0" Then Continue For
 
                 Select Case row("genSet_name").ToString
                     Case "set_upper"
@@ -661,10 +657,7 @@ Public Class clsAccessRight
         Try
             For Each row As DataRow In dt.Rows
 
-                If Not row("genSet_val").ToString = "0" Then
-                Else
-                    Continue For
-                End If
+                If row("genSet_val").ToString = "0" Then Continue For
 
                 Select Case row("genSet_name").ToString
                     Case "set_upper"
